@@ -445,13 +445,13 @@ Class cls_PelnotraCommonFunction
                 End If
                 str年齢 = int年齢.ToString
             Case EN_年齢.年齢_月のみ
-                ' Months since the last birthday month, reduced by one when today's day is before
-                ' the birth day.
-                int年齢 = DateDiff(DateInterval.Month, dt生年月日, curDate) Mod 12
+                ' Months since the last birthday: reduced by one when today's day is before
+                ' the birth day, then taken Mod 12.
+                int年齢 = DateDiff(DateInterval.Month, dt生年月日, curDate)
                 If CInt(curDate.ToString("dd")) < CInt(dt生年月日.ToString("dd")) Then
                     int年齢 -= 1
                 End If
-                str年齢 = int年齢.ToString
+                str年齢 = (int年齢 Mod 12).ToString
         End Select
 
         Return str年齢
