@@ -176,7 +176,6 @@ Class cls_PelnotraCommonFunction
 
         rg = New System.Drawing.Region(gp)
         lbl.Region = rg
-        rg.Dispose()
     End Sub
 
     '統一表記 Valに統一 
