@@ -105,7 +105,11 @@ Public Class CommonFunctionTests
 
     <Fact>
     Public Sub AppPathはライブラリのフォルダー()
-        Assert.True(File.Exists(Path.Combine(icf.AppPath, "PelnotraDialog.dll")))
+        Dim here As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Path.GetTempPath()
+        Dim folder As String = icf.AppPath
+        Environment.CurrentDirectory = here
+        Assert.True(File.Exists(Path.Combine(folder, "PelnotraDialog.dll")))
     End Sub
 
     <Fact>

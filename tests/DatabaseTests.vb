@@ -67,9 +67,11 @@ Public Class DatabaseTests
         Assert.True(icf.ExecQuery("INSERT INTO T_仕入先 VALUES (1, '東京商事')"))
         Dim ex As SqlException = Assert.Throws(Of SqlException)(Sub() icf.ExecQuery("INSERT INTO T_仕入先 VALUES (2, '大阪物産'); INSERT INTO 無い表 VALUES (3)"))
         Assert.Contains("無い表", ex.Message)
-        Dim rows As DataRowCollection = icf.GetQueryDataSet("SELECT 仕入先CD, 仕入先名 FROM T_仕入先").Tables("t_Tmp").Rows
-        Assert.Equal(1, rows.Count)
-        Assert.Equal("東京商事", rows(0)("仕入先名"))
+        Assert.True(icf.ExecQuery("INSERT INTO T_仕入先 VALUES (3, '名古屋製作所')"))
+        Dim rows As DataRowCollection = icf.GetQueryDataSet("SELECT 仕入先CD, 仕入先名 FROM T_仕入先 ORDER BY 仕入先CD").Tables("t_Tmp").Rows
+        Assert.Equal(2, rows.Count)
+        Assert.Equal({1L, "東京商事"}, rows(0).ItemArray)
+        Assert.Equal(3L, rows(1)("仕入先CD"))
     End Sub
 
     <Fact>
