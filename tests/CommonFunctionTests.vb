@@ -84,8 +84,7 @@ Public Class CommonFunctionTests
 
     <Fact>
     Public Sub ShowErrMsgは例外の文言を添えて見せる()
-        Dim result As DialogResult
-        Dim box() As String = Shown(Sub() result = icf.ShowErrMsg(New InvalidOperationException("壊れた"), "保存できません", "仕入先マスタ"))
+        Dim box() As String = Shown(Sub() icf.ShowErrMsg(New InvalidOperationException("壊れた"), "保存できません", "仕入先マスタ"))
         Assert.Equal({"仕入先マスタ", "保存できません" & vbCrLf & "[壊れた]"}, box)
     End Sub
 
