@@ -56,7 +56,8 @@ Class cls_PelnotraCommonFunction
                 Case 税込区分.外消費税
                     dbl消費税額 = dbl金額 * dbl税率
                 Case 税込区分.内消費税
-                    dbl消費税額 = dbl金額 * dbl税率 / (1 + dbl税率)
+                    ' In Decimal, so that e.g. 1,100 at 10% gives exactly 100 and not 99.99….
+                    dbl消費税額 = CDec(dbl金額) * CDec(dbl税率) / (1 + CDec(dbl税率))
             End Select
         Else : dbl消費税額 = 0
         End If
@@ -121,18 +122,21 @@ Class cls_PelnotraCommonFunction
 
         adoCn = New SqlConnection(m_Local.strConnectionString)
         cmd = New SqlCommand(strSQL, adoCn)
-        adoCn.Open()
-        DR = cmd.ExecuteReader()
-        If DR.Read Then
-            dbl税率 = DR("税No1") / 100
-        Else
-            MsgBox("税率が見つかりません[計算日=" & lng計算日, MsgBoxStyle.Information, "エラー")
-            dbl税率 = 0
-        End If
-        DR.Close()
-        cmd.Dispose()
-        adoCn.Close()
-        adoCn.Dispose()
+        Try
+            adoCn.Open()
+            DR = cmd.ExecuteReader()
+            If DR.Read Then
+                dbl税率 = DR("税No1") / 100
+            Else
+                MsgBox("税率が見つかりません[計算日=" & lng計算日, MsgBoxStyle.Information, "エラー")
+                dbl税率 = 0
+            End If
+            DR.Close()
+        Finally
+            cmd.Dispose()
+            adoCn.Close()
+            adoCn.Dispose()
+        End Try
         Return dbl税率
     End Function
 #Region "本年度開始日、終了日の文字列を"
@@ -267,7 +271,7 @@ Class cls_PelnotraCommonFunction
                 MsgBox(ex.Message)
                 Exit Function
             End Try
-            If blnReturn = False Then
+            If blnReturn = False And blnCreate Then
                 'ないから作成
                 Try
                     System.IO.Directory.CreateDirectory(strPath)
@@ -356,6 +360,7 @@ Class cls_PelnotraCommonFunction
             Throw ex
         Finally
             adoTr = Nothing
+            adoCn.Dispose()
             adoCn = Nothing
         End Try
         Return ret

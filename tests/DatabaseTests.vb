@@ -36,6 +36,7 @@ Public Class DatabaseTests
     <InlineData(20200101, 1235, 1, 1, 124)>
     <InlineData(20150101, 1250, 2, 2, 92)>
     <InlineData(20150101, 1250, 2, 1, 93)>
+    <InlineData(20200101, 1100, 2, 2, 100)>
     <InlineData(20190930, 1000, 1, 2, 80)>
     <InlineData(20191001, 1000, 1, 2, 100)>
     Public Sub 消費税は計算日の税率で(ByVal day As Integer, ByVal amount As Double, ByVal kind As Integer, ByVal rounding As Integer, ByVal expected As Integer)
