@@ -16,7 +16,7 @@ Public Class DatabaseTests
     ' The SQL Server stand-in of stubs/ on a free loopback port, with the schema of src/ loaded.
     Private Shared Function StartStandIn() As String
         Dim port As Integer = FreePort()
-        Dim args() As String = {port, IO.Path.GetTempFileName(), IO.Path.Combine(New cls_PelnotraCommonFunction().AppPath, "M_90____.sql")}
+        Dim args() As String = {port, IO.Path.GetTempFileName(), IO.Path.Combine(New cls_PelnotraCommonFunction().AppPath, "M_90_消費税.sql")}
         Dim server As New Threading.Thread(Sub() SqlServer.Main(args)) With {.IsBackground = True}
         server.Start()
         For attempt As Integer = 1 To 100
