@@ -49,7 +49,6 @@ Class cls_PelnotraCommonFunction
         ' and can show the message boxes.
         Dim dbl税率 As Double = Get_税率(int計算日)
         Dim dbl消費税額 As Double
-        Dim t As Integer
         If dbl金額 <> 0 Then
             ' Any other 税込区分 value leaves the tax at 0.
             Select Case int税込区分
@@ -65,9 +64,7 @@ Class cls_PelnotraCommonFunction
         dbl消費税額 = Calc_端数処理(dbl消費税額, int端数処理)
         ' The implicit Double-to-Integer conversion throws OverflowException outside the Integer
         ' range.
-        t = dbl消費税額
-
-        Return t
+        Return dbl消費税額
 
     End Function
     ''' <summary>
