@@ -171,8 +171,8 @@ Class cls_PelnotraCommonFunction
         gp.StartFigure()
         gp.AddArc(New Rectangle(0, 0, 10, 10), 180, 90)
         gp.AddArc(New Rectangle(lbl.Width - 10, 0, 10, 10), -90, 90)
-        gp.AddArc(New Rectangle(lbl.Width - 10, lbl.Height - 5 - 5, 10, 10), 0, 90)
-        gp.AddArc(New Rectangle(0, lbl.Height - 5 - 5, 10, 10), 90, 90)
+        gp.AddArc(New Rectangle(lbl.Width - 10, lbl.Height - 10, 10, 10), 0, 90)
+        gp.AddArc(New Rectangle(0, lbl.Height - 10, 10, 10), 90, 90)
         gp.CloseFigure()
 
         rg = New System.Drawing.Region(gp)
