@@ -4,12 +4,12 @@ Public Class CommonFunctionTests
     Private ReadOnly icf As New cls_PelnotraCommonFunction()
 
     <Theory>
-    <InlineData(2.5, 1, 3.0)>
-    <InlineData(-2.5, 1, -3.0)>
-    <InlineData(2.7, 2, 2.0)>
-    <InlineData(-2.7, 2, -2.0)>
-    <InlineData(2.1, 3, 3.0)>
-    <InlineData(-2.1, 3, -3.0)>
+    <InlineData(2.5, cls_PelnotraCommonFunction.端数処理.四捨五入, 3.0)>
+    <InlineData(-2.5, cls_PelnotraCommonFunction.端数処理.四捨五入, -3.0)>
+    <InlineData(2.7, cls_PelnotraCommonFunction.端数処理.切捨, 2.0)>
+    <InlineData(-2.7, cls_PelnotraCommonFunction.端数処理.切捨, -2.0)>
+    <InlineData(2.1, cls_PelnotraCommonFunction.端数処理.切上, 3.0)>
+    <InlineData(-2.1, cls_PelnotraCommonFunction.端数処理.切上, -3.0)>
     Public Sub 端数処理_三つの方法を負の値では鏡のように(ByVal value As Double, ByVal mode As Integer, ByVal expected As Double)
         Assert.Equal(expected, icf.Calc_端数処理(value, mode))
     End Sub

@@ -32,13 +32,13 @@ Public Class DatabaseTests
     End Function
 
     <Theory>
-    <InlineData(20200101, 1235, 1, 2, 123)>
-    <InlineData(20200101, 1235, 1, 1, 124)>
-    <InlineData(20150101, 1250, 2, 2, 92)>
-    <InlineData(20150101, 1250, 2, 1, 93)>
-    <InlineData(20200101, 1100, 2, 2, 100)>
-    <InlineData(20190930, 1000, 1, 2, 80)>
-    <InlineData(20191001, 1000, 1, 2, 100)>
+    <InlineData(20200101, 1235, cls_PelnotraCommonFunction.税込区分.外消費税, cls_PelnotraCommonFunction.端数処理.切捨, 123)>
+    <InlineData(20200101, 1235, cls_PelnotraCommonFunction.税込区分.外消費税, cls_PelnotraCommonFunction.端数処理.四捨五入, 124)>
+    <InlineData(20150101, 1250, cls_PelnotraCommonFunction.税込区分.内消費税, cls_PelnotraCommonFunction.端数処理.切捨, 92)>
+    <InlineData(20150101, 1250, cls_PelnotraCommonFunction.税込区分.内消費税, cls_PelnotraCommonFunction.端数処理.四捨五入, 93)>
+    <InlineData(20200101, 1100, cls_PelnotraCommonFunction.税込区分.内消費税, cls_PelnotraCommonFunction.端数処理.切捨, 100)>
+    <InlineData(20190930, 1000, cls_PelnotraCommonFunction.税込区分.外消費税, cls_PelnotraCommonFunction.端数処理.切捨, 80)>
+    <InlineData(20191001, 1000, cls_PelnotraCommonFunction.税込区分.外消費税, cls_PelnotraCommonFunction.端数処理.切捨, 100)>
     Public Sub 消費税は計算日の税率で(ByVal day As Integer, ByVal amount As Double, ByVal kind As Integer, ByVal rounding As Integer, ByVal expected As Integer)
         Assert.Null(Shown(Sub() Assert.Equal(expected, icf.Calc_消費税(day, amount, kind, rounding))))
     End Sub
